@@ -1,5 +1,3 @@
-Imports EvlaVelData.KHSqlDBConnect
-
 Class KHMaintainClientContact
 
    Private msClientCode As String = String.Empty
@@ -64,7 +62,7 @@ Class KHMaintainClientContact
       Dim parms As OleDb.OleDbParameter() = {oParm1}
       Dim oDS As DataSet = Nothing
       Try
-         oDS = KHD.FillDataSetWithoutTransaction("[dbo].[ky_NETSPXMLMatterSearch2]", parms, True)
+         oDS = Globals.KHD.FillDataSetWithoutTransaction("[dbo].[ky_NETSPXMLMatterSearch2]", parms, True)
       Catch
       End Try
 
@@ -95,7 +93,7 @@ Class KHMaintainClientContact
 
       parms = {oParm2, oParm3}
       Try
-         oDS = KHD.FillDataSet("[dbo].[ky_NETSPCopyClientContactByEmailToNewClient]", parms, True)
+         oDS = Globals.KHD.FillDataSet("[dbo].[ky_NETSPCopyClientContactByEmailToNewClient]", parms, True)
       Catch
       End Try
 
@@ -164,7 +162,7 @@ Class KHMaintainClientContact
 
             Dim parms As OleDb.OleDbParameter() = {oParm1, oParm2, oParm3}
 
-            KHD.ExecuteNonQuery("[dbo].[ky_NETCONDeleteOtherContacts]", parms, True)
+            Globals.KHD.ExecuteNonQuery("[dbo].[ky_NETCONDeleteOtherContacts]", parms, True)
 
          End If
       End If
@@ -187,7 +185,7 @@ Class KHMaintainClientContact
          Dim parms As OleDb.OleDbParameter() = {oParm1, oParm2}
          Dim oDS As DataSet = Nothing
          Try
-            oDS = KHD.FillDataSetWithoutTransaction("[dbo].[ky_NETCONFetchOtherContactDetails2]", parms, True)
+            oDS = Globals.KHD.FillDataSetWithoutTransaction("[dbo].[ky_NETCONFetchOtherContactDetails2]", parms, True)
          Catch
          End Try
 
@@ -393,7 +391,7 @@ Class KHMaintainClientContact
       If mnNumContact = 0 Then
          ' ADD NEW RECORD (set mnNumContact)
          Try
-            oDS = KHD.FillDataSet("[dbo].[ky_NETSPXMLSaveClientContact]", parms, True)
+            oDS = Globals.KHD.FillDataSet("[dbo].[ky_NETSPXMLSaveClientContact]", parms, True)
          Catch ex As Exception
 
          End Try
@@ -412,7 +410,7 @@ Class KHMaintainClientContact
          End If
       Else
          ' SAVE EXISTING RECORD
-         KHD.ExecuteNonQuery("[dbo].[ky_NETSPXMLSaveClientContact]", parms, True)
+         Globals.KHD.ExecuteNonQuery("[dbo].[ky_NETSPXMLSaveClientContact]", parms, True)
       End If
 
       Window.GetWindow(Me).DialogResult = True
