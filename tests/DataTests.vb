@@ -31,7 +31,7 @@ Public Class DataTests
     Public Sub KHDIsNothingAndStatusesEmptyWhenTheServerCannotBeReached()
         Globals.KHD?.CloseConnection()
         Dim sSetting As String = Environment.GetEnvironmentVariable("KH_CONNECTION_STRING")
-        Environment.SetEnvironmentVariable("KH_CONNECTION_STRING", "Server=localhost;Port=1;Database=khpractice;User ID=khuser;Password=khpass")
+        Environment.SetEnvironmentVariable("KH_CONNECTION_STRING", EvlavelData.KHData.DefaultConnectionString.Replace("Port=3306", "Port=1"))
         Try
             Assert.Null(Globals.KHD)
             Assert.Empty(MaritalStatus.GetMaritalStatuses(String.Empty))
