@@ -393,7 +393,8 @@ Class KHMaintainClientContact
          Try
             oDS = Globals.KHD.FillDataSet("[dbo].[ky_NETSPXMLSaveClientContact]", parms, True)
          Catch ex As Exception
-
+            ' Nothing was saved: the dialog stays open, as when no number comes back below.
+            Return
          End Try
          If oDS IsNot Nothing Then
             Try

@@ -55,12 +55,10 @@ Public Class Skin
             If mbBodyFill Then
                 Return moBodyFill
             Else
-                'gate
-                mbBodyFill = True
                 'set
                 moBodyFill = System.Windows.Media.ColorConverter.ConvertFromString(KHSkin.bgBodyFill)
-                ' The gate was raised before converting, so if ConvertFromString throws it is not
-                ' retried and later reads return the unset default Color.
+                'gate, once the conversion has worked, so a failed one is tried again on the next read
+                mbBodyFill = True
                 Return moBodyFill
             End If
         End Get
@@ -75,11 +73,10 @@ Public Class Skin
             If mbControlBrush Then
                 Return moControlBrush
             Else
-                'gate
-                mbControlBrush = True
                 'set
                 moControlBrush = System.Windows.Media.ColorConverter.ConvertFromString(KHSkin.bgControlBrushKey)
-                ' Same gate-first order as BodyFill: a failed conversion is never retried.
+                'gate
+                mbControlBrush = True
                 Return moControlBrush
             End If
         End Get
@@ -94,10 +91,10 @@ Public Class Skin
             If mbHighlightBrush Then
                 Return moHighlightBrush
             Else
-                'gate
-                mbHighlightBrush = True
                 'set
                 moHighlightBrush = System.Windows.Media.ColorConverter.ConvertFromString(KHSkin.bgHighlightBrushKey)
+                'gate
+                mbHighlightBrush = True
                 Return moHighlightBrush
             End If
         End Get
