@@ -124,22 +124,22 @@ Class KHMaintainClientContact
    End Sub
 
    ''' <summary>
-   ''' sClientCode is passed to DoNew as the search value for the client lookup.
+   ''' sCaseCode is passed to DoNew as the search value for the client lookup.
    ''' </summary>
-   Public Sub New(ByVal sClientCode As String)
+   Public Sub New(ByVal sCaseCode As String)
 
-      DoNew(sClientCode, 0, String.Empty)
+      DoNew(sCaseCode, 0, String.Empty)
 
    End Sub
 
-   Public Sub New(ByVal sClientCode As String, ByVal nNumContact As Int32)
+   Public Sub New(ByVal sCaseCode As String, ByVal nNumContact As Int32)
 
-      DoNew(sClientCode, nNumContact, String.Empty)
+      DoNew(sCaseCode, nNumContact, String.Empty)
    End Sub
 
-   Public Sub New(ByVal sClientCode As String, ByVal nNumContact As Int32, ByVal sEmailAddress As String)
+   Public Sub New(ByVal sCaseCode As String, ByVal nNumContact As Int32, ByVal sEmailAddress As String)
 
-      DoNew(sClientCode, 0, sEmailAddress)
+      DoNew(sCaseCode, 0, sEmailAddress)
 
    End Sub
 
