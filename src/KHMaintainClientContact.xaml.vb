@@ -88,7 +88,7 @@ Class KHMaintainClientContact
          Return
       End If
 
-      Dim oParm2 As New OleDb.OleDbParameter("EmailAddresss", OleDb.OleDbType.VarChar, 100) : oParm2.Value = sEmailAddress
+      Dim oParm2 As New OleDb.OleDbParameter("EmailAddress", OleDb.OleDbType.VarChar, 100) : oParm2.Value = sEmailAddress
       Dim oParm3 As New OleDb.OleDbParameter("NewCase", OleDb.OleDbType.VarChar, 10) : oParm3.Value = msClientCode
 
       parms = {oParm2, oParm3}

@@ -8,10 +8,10 @@ Friend Class MaritalStatus
         Dim oSqlParms(0) As OleDb.OleDbParameter
         Dim ods As DataSet = Nothing
         'Set up params
-        Dim oParmAssciateCode As New OleDb.OleDbParameter("AssciateCode",
+        Dim oParmAssociateCode As New OleDb.OleDbParameter("AssociateCode",
           OleDb.OleDbType.VarChar, 10)
-        oParmAssciateCode.Value = sSelectedStatus
-        oSqlParms(0) = oParmAssciateCode
+        oParmAssociateCode.Value = sSelectedStatus
+        oSqlParms(0) = oParmAssociateCode
         Try
             ' Any failure here, including KHD returning Nothing, is swallowed and leaves ods as
             ' Nothing, so the caller gets an empty dictionary rather than an error.

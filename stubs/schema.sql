@@ -46,7 +46,7 @@ END//
 
 -- Copies the contact with this email to client pNewCase as its next contact number; no row when
 -- no contact has that email.
-CREATE PROCEDURE ky_NETSPCopyClientContactByEmailToNewClient(IN pEmailAddresss VARCHAR(100), IN pNewCase VARCHAR(10))
+CREATE PROCEDURE ky_NETSPCopyClientContactByEmailToNewClient(IN pEmailAddress VARCHAR(100), IN pNewCase VARCHAR(10))
 BEGIN
     DECLARE nNext INT;
     DECLARE nCopied INT;
@@ -56,7 +56,7 @@ BEGIN
            FaxNumber, FirstName, HomePhone, Mobile, Occupation, PostalCode, DXREF, PPSNumber, Surname,
            WorkPhone, BankName, BankAddress, BankSortCode, BankAccNo, IBAN, BIC, BankType, MStatus,
            DOB, DateofDeath, MarriageDate
-    FROM ClientContacts WHERE pEmailAddresss <> '' AND EmailAddress = pEmailAddresss
+    FROM ClientContacts WHERE pEmailAddress <> '' AND EmailAddress = pEmailAddress
     ORDER BY ClientCode, ContactNumber LIMIT 1;
     SET nCopied = ROW_COUNT();
     SELECT nNext AS AddedClientContactNumber FROM DUAL WHERE nCopied > 0;
@@ -67,7 +67,7 @@ BEGIN
     SELECT * FROM ClientContacts WHERE ClientCode = pClientCode AND ContactNumber = pCLNUMCONTACT;
 END//
 
-CREATE PROCEDURE ky_NETCONFetchMaritalStatus(IN pAssciateCode VARCHAR(10))
+CREATE PROCEDURE ky_NETCONFetchMaritalStatus(IN pAssociateCode VARCHAR(10))
 BEGIN
     SELECT Code, MaritialStatus FROM MaritalStatuses ORDER BY Code;
 END//
