@@ -157,7 +157,7 @@ Class KHMaintainClientContact
       If Cancelled Then
          If mnNumContact > 0 Then
             Dim oParm1 As New OleDb.OleDbParameter("@ClientCode", OleDb.OleDbType.VarChar, 20) : oParm1.Value = msClientCode
-            Dim oParm2 As New OleDb.OleDbParameter("@ClientCode", OleDb.OleDbType.Integer) : oParm2.Value = mnNumContact
+            Dim oParm2 As New OleDb.OleDbParameter("@NumContact", OleDb.OleDbType.Integer) : oParm2.Value = mnNumContact
             Dim oParm3 As New OleDb.OleDbParameter("@Result", OleDb.OleDbType.VarChar, 10) : oParm3.Value = String.Empty : oParm3.Direction = ParameterDirection.Output
 
             Dim parms As OleDb.OleDbParameter() = {oParm1, oParm2, oParm3}
