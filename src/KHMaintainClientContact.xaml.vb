@@ -302,7 +302,7 @@ Class KHMaintainClientContact
          ' The attribute name is the control name minus its two-letter prefix, e.g. tbCLINITS
          ' gives "CLINITS" and dpDob gives "Dob". Renaming a control changes the XML sent.
          Dim sFieldName As String = oTextBox.Name.Substring(2)
-         SetXMLValue(oXML, oRoot, sFieldName, oTextBox.Text.ToString.Trim)
+         SetXMLValue(oXML, oRoot, sFieldName, oTextBox.Text.Trim)
          Exit Sub
       End If
       Dim oDatePicker As DatePicker = TryCast(oControl, DatePicker)
